@@ -90,7 +90,9 @@ Public Class Service1
 
 
             End Using
-            response = request.GetResponse().ToString()
+            Using webResponse As System.Net.WebResponse = request.GetResponse()
+                response = New System.IO.StreamReader(webResponse.GetResponseStream()).ReadToEnd()
+            End Using
             Return response
         Catch ex As Exception
             EventLog.WriteEntry("Error P2P " + ex.Message)
