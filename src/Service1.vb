@@ -132,6 +132,8 @@ Public Class Service1
         End Try
     End Function
     Sub Build_htmldoc(ByVal nvrdetails As ArrayList, ByVal outputfolder As String)
+        Dim reader As System.IO.StreamReader = Nothing
+        Dim writer As System.IO.StreamWriter = Nothing
         Try
             ' 1. Open base file
             Call CopyDirectory(System.IO.Path.GetDirectoryName(System.Environment.GetCommandLineArgs(0)) + "\vendor", outputfolder + "\vendor")
@@ -140,9 +142,9 @@ Public Class Service1
             Call CopyDirectory(System.IO.Path.GetDirectoryName(System.Environment.GetCommandLineArgs(0)) + "\images", outputfolder + "\images")
             Call CopyDirectory(System.IO.Path.GetDirectoryName(System.Environment.GetCommandLineArgs(0)) + "\js", outputfolder + "\js")
 
-            Dim reader As System.IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(System.IO.Path.GetDirectoryName(System.Environment.GetCommandLineArgs(0)) + "\indexbase.txt")
+            reader = My.Computer.FileSystem.OpenTextFileReader(System.IO.Path.GetDirectoryName(System.Environment.GetCommandLineArgs(0)) + "\indexbase.txt")
 
-            Dim writer As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(outputfolder + "\Report.html", False)
+            writer = My.Computer.FileSystem.OpenTextFileWriter(outputfolder + "\Report.html", False)
             ' indexbase.txt layout: 48 header lines copied as is, then 5 row-template lines with
             ' "XXX" placeholders, then 31 footer lines. Changing the template's line count shifts
             ' these blocks.
@@ -225,10 +227,12 @@ Public Class Service1
             For i = 1 To 31
                 writer.WriteLine(reader.ReadLine)
             Next
-            writer.Close()
-            reader.Close()
 
         Catch ex As Exception
+            EventLog.WriteEntry("Error report " + ex.Message)
+        Finally
+            If writer IsNot Nothing Then writer.Close()
+            If reader IsNot Nothing Then reader.Close()
         End Try
 
 
