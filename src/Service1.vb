@@ -364,13 +364,14 @@ Public Class Service1
 
     Public Function GetSettings() As Boolean
         Dim answer As Boolean = False
+        Dim SR As System.IO.StreamReader = Nothing
         Try
             ' Settings live under the common application data folder, shared by all accounts.
             Dim dataFolder As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) + "\ElveVio_NVRStatus"
             If Not IO.Directory.Exists(dataFolder) Then
                 IO.Directory.CreateDirectory(dataFolder)
             End If
-            Dim SR As System.IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(dataFolder + "\settings.ini")
+            SR = My.Computer.FileSystem.OpenTextFileReader(dataFolder + "\settings.ini")
             Dim line As String = ""
             Dim zeit As Date = Nothing
             line = SR.ReadLine
@@ -387,13 +388,14 @@ Public Class Service1
             Me.timetorunhour = zeit.Hour
             Me.timetorunminute = zeit.Minute
 
-            SR.Close()
             answer = True
 
 
         Catch ex As Exception
             answer = False
 
+        Finally
+            If SR IsNot Nothing Then SR.Close()
         End Try
         Return answer
     End Function
