@@ -276,7 +276,7 @@ Public Class Service1
         Else
             Dim splittedlines() As String
             ' Splitting on CR only leaves a leading LF on later lines, which Contains ignores.
-            splittedlines = Split(getevents, Chr(13))
+            splittedlines = Split(getevents, vbCr)
             Dim newline As String = ""
             For Each line As String In splittedlines
                 newline = line
