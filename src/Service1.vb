@@ -34,8 +34,7 @@ Public Class Service1
 
         ' Relies on implicit string-to-number conversion of the stored hour and minute.
         If timetorunhour = Date.Now.Hour And Date.Now.Minute = timetorunminute Then
-            Dim nvrs As New ArrayList
-            nvrs = Getlistofnvrs(Me.filelist)
+            Dim nvrs As ArrayList = Getlistofnvrs(Me.filelist)
             Me.Build_htmldoc(nvrs, Me.outputfolder)
 
             ' After a run, 240000 ms (4 minutes) passes before the next check, so the same
@@ -53,7 +52,6 @@ Public Class Service1
             Dim data As String
             Dim buffer As Byte()
             Dim request As System.Net.HttpWebRequest 'Request object'
-            Dim response As String
             'Create credential cache object'
             Dim networkCredentials As New System.Net.CredentialCache()
 
@@ -73,7 +71,7 @@ Public Class Service1
             'Add credentials to the request'
             request.Credentials = networkCredentials
             Dim encoding As New System.Text.UTF8Encoding()
-            data = ("p2p_support 0")
+            data = "p2p_support 0"
             buffer = encoding.GetBytes(data)
 
             request.Method = "POST"
@@ -81,7 +79,7 @@ Public Class Service1
             request.ContentType = "application/x-www-form-urlencoded"
 
             ' add content-length that is the byte size of the request.
-            request.ContentLength = CLng(buffer.Length)
+            request.ContentLength = buffer.Length
 
             Using requestStream As System.IO.Stream = request.GetRequestStream()
 
@@ -91,9 +89,8 @@ Public Class Service1
 
             End Using
             Using webResponse As System.Net.WebResponse = request.GetResponse()
-                response = New System.IO.StreamReader(webResponse.GetResponseStream()).ReadToEnd()
+                Return New System.IO.StreamReader(webResponse.GetResponseStream()).ReadToEnd()
             End Using
-            Return response
         Catch ex As Exception
             EventLog.WriteEntry("Error P2P " + ex.Message)
             Return String.Empty
@@ -178,14 +175,12 @@ Public Class Service1
                 If issues.Contains(";") = True Then
                     Dim splittederror() As String
                     splittederror = Split(issues, ";")
-                    Dim tempstring As String = ""
                     For Each issue As String In splittederror
                         ' "Has a lost harddisk;Has problem with recording;" splits into three
                         ' parts; the trailing empty part is skipped, giving two report rows.
-                        tempstring = issue
-                        If tempstring <> "" Then
+                        If issue <> "" Then
                             newline2 = templine2.Replace("XXX", ip)
-                            newline3 = templine3.Replace("XXX", tempstring)
+                            newline3 = templine3.Replace("XXX", issue)
                             ' Date.Now becomes text in the service account's current culture.
                             newline4 = templine4.Replace("XXX", Date.Now)
                             writer.WriteLine(templine1)
@@ -277,16 +272,13 @@ Public Class Service1
             Dim splittedlines() As String
             ' Splitting on CR only leaves a leading LF on later lines, which Contains ignores.
             splittedlines = Split(getevents, vbCr)
-            Dim newline As String = ""
-            For Each line As String In splittedlines
-                newline = line
-
+            For Each newline As String In splittedlines
                 If newline.Contains("SystemEvent.HDDFail=True") Then
                     ' Has a broken HDD
                     issuelist = issuelist + "Has problem with a disk harddisk;"
                 ElseIf newline.Contains("Videoloss=True") Then
                     ' Has a videoloss
-                    Dim x As Integer = Int(Split(line, ".")(1)) + 1
+                    Dim x As Integer = Int(Split(newline, ".")(1)) + 1
                     issuelist = issuelist + "Has videoloss on camera: " + x.ToString + ";"
                 ElseIf newline.Contains("HDDNone=True") Then
                     ' Has a lost harddisk
@@ -305,7 +297,7 @@ Public Class Service1
                 ElseIf newline.Contains("NetworkCameraConnect=True") Then
                     'has a not connecting camera
 
-                    Dim channel As Integer = Int(Split(line, ".")(1))
+                    Dim channel As Integer = Int(Split(newline, ".")(1))
                     Dim recordstatus As String = ""
                     recordstatus = CheckRecordingStatus(ipaddress, user, password, channel)
                     ' A "" or "01" failure result has no "TotalCount=0", so it adds no issue.
@@ -333,8 +325,7 @@ Public Class Service1
         ' Check what are the events
         Try
             Dim authenticator = New NUI.DigestAuthFixer("http://" + IP, Username, Password)
-            Dim events As String = authenticator.GrabResponse("/stw-cgi/eventstatus.cgi?msubmenu=eventstatus&action=check")
-            Return events
+            Return authenticator.GrabResponse("/stw-cgi/eventstatus.cgi?msubmenu=eventstatus&action=check")
 
         Catch ex As Exception
             If ex.Message.Contains("404") Then
@@ -351,8 +342,7 @@ Public Class Service1
             Dim authenticator = New NUI.DigestAuthFixer("http://" + IP, Username, Password)
             ' Window covers yesterday 00:00 to today 00:00; "%20" is the encoded space between
             ' date and time.
-            Dim events As String = authenticator.GrabResponse("/stw-cgi/recording.cgi?msubmenu=timeline&action=view&ChannelIDList=" + Channel + "&FromDate=" + Date.Now.AddDays(-1).ToString("yyyy-MM-dd") + "%2000:00:00&ToDate=" + Date.Now.ToString("yyyy-MM-dd") + "%2000:00:00")
-            Return events
+            Return authenticator.GrabResponse("/stw-cgi/recording.cgi?msubmenu=timeline&action=view&ChannelIDList=" + Channel + "&FromDate=" + Date.Now.AddDays(-1).ToString("yyyy-MM-dd") + "%2000:00:00&ToDate=" + Date.Now.ToString("yyyy-MM-dd") + "%2000:00:00")
         Catch ex As Exception
             If ex.Message.Contains("404") Then
                 Return "01"
