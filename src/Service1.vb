@@ -161,9 +161,9 @@ Public Class Service1
             Dim user As String = ""
             Dim password As String = ""
             Dim anyissues As Boolean = False
-            For Each line2 As String In nvrdetails
+            For Each nvrline As String In nvrdetails
                 Dim splitted() As String
-                splitted = Split(line2, ",")
+                splitted = Split(nvrline, ",")
                 ip = splitted(0)
                 user = splitted(1)
                 password = splitted(2)
@@ -278,8 +278,8 @@ Public Class Service1
                     issuelist = issuelist + "Has problem with a disk harddisk;"
                 ElseIf newline.Contains("Videoloss=True") Then
                     ' Has a videoloss
-                    Dim x As Integer = Int(Split(newline, ".")(1)) + 1
-                    issuelist = issuelist + "Has videoloss on camera: " + x.ToString + ";"
+                    Dim camera As Integer = Int(Split(newline, ".")(1)) + 1
+                    issuelist = issuelist + "Has videoloss on camera: " + camera.ToString + ";"
                 ElseIf newline.Contains("HDDNone=True") Then
                     ' Has a lost harddisk
                     issuelist = issuelist + "Has a lost harddisk;"
